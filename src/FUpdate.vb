@@ -43,7 +43,7 @@ Public Class FUpdate
             MessageBox.Show("Error in recordError() - Detailed Error log:" & Environment.NewLine & exDirectoryNotFound.ToString(), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, localizedOptions)
         Catch exIO As IO.IOException
             MessageBox.Show("Error in recordError() - Detailed Error log:" & Environment.NewLine & exIO.ToString(), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, localizedOptions)
-        Catch exSecurity As Security.SecurityException
+        Catch exSecurity As System.Security.SecurityException
             MessageBox.Show("Error in recordError() - Detailed Error log:" & Environment.NewLine & exSecurity.ToString(), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, localizedOptions)
         Catch exObjectDisposed As ObjectDisposedException
             MessageBox.Show("Error in recordError() - Detailed Error log:" & Environment.NewLine & exObjectDisposed.ToString(), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, localizedOptions)
