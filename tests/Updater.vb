@@ -113,5 +113,7 @@ Public Class Session
     Public Sub Dispose() Implements IDisposable.Dispose
         ticker.Dispose()
         Form.Dispose()
+        'Application.Exit leaves a quit message that would end the next session's first message box
+        Application.DoEvents()
     End Sub
 End Class
