@@ -142,7 +142,7 @@ Public Class FUpdate
         End While
 
         'Extract the files from the Updater zip file
-        unzipAllFiles(downloadTo & updaterZip.Substring(updaterZip.LastIndexOf("/", StringComparison.Ordinal) + 1))
+        If Not unzipAllFiles(downloadTo & updaterZip.Substring(updaterZip.LastIndexOf("/", StringComparison.Ordinal) + 1)) Then Return
 
         'Delete Updater Zip
         'If ElvaNor.zip exists then delete it
@@ -365,6 +365,10 @@ Public Class FUpdate
         'Delete Version Text File
         'If Version.txt exists then delete it
         deleteFile(downloadTo & versionFilename)
+        If String.IsNullOrEmpty(serverVersion) OrElse String.IsNullOrEmpty(updateVersion) Then
+            lblDetails.Text = "Failed to read " & versionFilename
+            Return
+        End If
 
         Dim upd() As String = updateVersion.Split(CChar("."))
 
@@ -416,6 +420,7 @@ Public Class FUpdate
             Else
                 'Exiting the application when NOT updateing the updater.
                 Application.Exit()
+                Return
             End If
         End If   'Updating the updater
 
@@ -523,7 +528,7 @@ Public Class FUpdate
 
     'Unzip all files from a zip file
 
-    Private Sub unzipAllFiles(ByVal zipFileName As String)
+    Private Function unzipAllFiles(ByVal zipFileName As String) As Boolean
 
         'Examine each file in the zip file and extract to downloadTo
         'A progress bar is used to show that something is happing.
@@ -558,14 +563,16 @@ Public Class FUpdate
                 '======================================================
                 count += 1
             Next
+            Return True
         Catch ex As Exception
             recordError(ex.ToString)
             MessageBox.Show("Error in unzipAllFiles()" & Environment.NewLine & _
                             "Check ""UpdaterLog.txt"" for detailed error messages.", _
                             Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error, _
                             MessageBoxDefaultButton.Button1, localizedOptions)
+            Return False
         End Try
-    End Sub
+    End Function
 
     'download completed event
     Private Sub WebClient1_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles WebClient1.DownloadFileCompleted

@@ -38,6 +38,31 @@ Public Class ErrorPathTests
     End Sub
 
     <Fact>
+    Public Sub AVersionFileOfOneLineEndsTheCheck()
+        server.Serve("Version.txt", Text.Encoding.ASCII.GetBytes("1.0.0.0" & vbCrLf))
+        Using s As New Session()
+            Assert.True(s.WaitFor(Function() s.Control("lblDetails").Text = "Failed to read Version.txt"))
+            Assert.False(s.Control("btnStartBrisaLin").Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ABrokenUpdaterZipIsNotHandedToCmd()
+        server.ServeVersions("99.0.0.0", "5.2.1006.11")
+        server.Serve("ElvaNor.zip", New Byte(99) {})
+        Try
+            Using s As New Session()
+                Assert.True(s.Checked())
+                Assert.StartsWith("Error in unzipAllFiles()", s.Messages.Last())
+            End Using
+            Assert.False(File.Exists("updater.bat"))
+        Finally
+            File.Delete("cmd.log")
+            File.Delete("updater.bat")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SetupMissingOnServerIsLoggedAndGivesTheButtonsBack()
         server.ServeVersions("1.0.0.0", "5.2.1006.12")
         server.Remove("BrisaLinSetup.msi")
