@@ -551,8 +551,8 @@ Public Class FUpdate
                     End If
                 Else
                     'It is file.  Is it a root file or a subdirectory file
-                    Dim xx As String() = entry.FileName.Split(CChar("/"))
-                    If xx.Length > 1 Then
+                    Dim pathParts As String() = entry.FileName.Split(CChar("/"))
+                    If pathParts.Length > 1 Then
                         'it is a file in a subdirectory
                         unzip.Entries.Extract(entry.FileName, downloadTo & entry.FileName)
                     Else
