@@ -69,7 +69,6 @@ Public Class FUpdate
         Dim dtTimeUp As DateTime
 
         Const vSecond As Double = 1 / 86400
-        Now.AddSeconds(vSecond)
         dtTimeUp = Now.AddSeconds(vSecond).AddSeconds(dblSecs)
         While Now <= dtTimeUp
             Application.DoEvents()
